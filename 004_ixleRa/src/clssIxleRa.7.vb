@@ -71,7 +71,6 @@ Partial Public Class clssIxleRa
 
     End Class
 
-    Public Const MaxGet As Int32 = 2500
     Private base As String = "https://wsrest.service.example/service1/"
     Public token As String = ""
     ''' <summary>
