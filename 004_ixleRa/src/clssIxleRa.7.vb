@@ -71,7 +71,7 @@ Partial Public Class clssIxleRa
 
     End Class
 
-    Private base As String = "https://wsrest.service.example/service1/"
+    Private base As String = If(Environment.GetEnvironmentVariable("IXLERA_BASE"), "https://wsrest.service.example/service1/")
     Public token As String = ""
     ''' <summary>
     ''' Parallel arrays indexed by market day; int2julian reads intDate and returns JD at the same
