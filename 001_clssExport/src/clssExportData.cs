@@ -19,7 +19,7 @@ namespace clssExport
         public clssIxleRa ft = new clssIxleRa();
         public string exportkey = "";
         ConcurrentDictionary<string, clssLightningJsonAPI.clssLightningJsonAPI.FTData> cache_divadj = new ConcurrentDictionary<string, clssLightningJsonAPI.clssLightningJsonAPI.FTData>();
-        string _base = "https://export.marketdata.example/v1/xml/divadjprices";
+        string _base = Environment.GetEnvironmentVariable("EXPORT_BASE") ?? "https://export.marketdata.example/v1/xml/divadjprices";
 
         // events
         public event evt_logEventHandler evt_log;

@@ -17,7 +17,7 @@ namespace clssLightningJsonAPI
     {
         public string token;
         public string appid;
-        const string @base = @"https://api.example/v1/";
+        static readonly string @base = Environment.GetEnvironmentVariable("JSONAPI_BASE") ?? @"https://api.example/v1/";
         public dllJsonAPI()
         {
             token = "";
