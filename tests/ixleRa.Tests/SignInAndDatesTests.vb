@@ -6,6 +6,8 @@ Public Class SignInAndDatesTests
         Assert.NotEqual("", ft.token)
         Assert.Equal(ft.JD.Count, ft.JDate.Count)
         Assert.Equal(32387, ft.JD(1))
+        ' The band limits that julian2marketdate searches by.
+        Assert.Equal({33830, 35276, 36724, 38181}, {ft.JD(1000), ft.JD(2000), ft.JD(3000), ft.JD(4000)})
         Assert.Equal(#9/1/1988#, ft.JDate(1))
         Assert.Equal("09-01-1988", ft.strDate(1))
         Assert.Equal(19880901, ft.intDate(1))
