@@ -23,8 +23,11 @@ namespace MarketData
                 if (!prices.ContainsKey(row[0].ToUpper())) prices[row[0].ToUpper()] = new List<string[]>();
                 prices[row[0].ToUpper()].Add(row);
             }
+            foreach (var rows in prices.Values) rows.Sort((a, b) => Date(a).CompareTo(Date(b)));
             Families = Read(folder, "families.csv");
         }
+
+        static DateTime Date(string[] row) { return DateTime.Parse(row[1], CultureInfo.InvariantCulture); }
 
         static List<string[]> Read(string folder, string file)
         {
@@ -48,24 +51,18 @@ namespace MarketData
             return text == "" ? 0 : float.Parse(text, CultureInfo.InvariantCulture);
         }
 
-        // Each row takes effect on the first market day on or after its date.
-        List<string[]> Rows(string ticker)
-        {
-            List<string[]> rows;
-            if (!prices.TryGetValue(ticker.Trim().ToUpper(), out rows)) return new List<string[]>();
-            return rows.OrderBy(r => DateTime.Parse(r[1], CultureInfo.InvariantCulture)).ToList();
-        }
-
-        /// <summary>Closes as quoted, a value a market day, the last one carried forward; dividends on their ex-dates.</summary>
+        /// <summary>Closes as quoted, a value a market day, the last one carried forward; dividends on their ex-dates.
+        /// Each row takes effect on the first market day on or after its date.</summary>
         public float[] Closes(string ticker, float[] dividends = null)
         {
-            var rows = Rows(ticker);
+            List<string[]> rows;
+            if (!prices.TryGetValue(ticker.Trim().ToUpper(), out rows)) rows = new List<string[]>();
             var closes = new float[Days.Count];
             int r = 0;
             for (int d = 1; d < Days.Count; d++)
             {
                 closes[d] = closes[d - 1];
-                for (; r < rows.Count && DateTime.Parse(rows[r][1], CultureInfo.InvariantCulture) <= Days[d]; r++)
+                for (; r < rows.Count && Date(rows[r]) <= Days[d]; r++)
                 {
                     closes[d] = Number(rows[r][2]);
                     if (dividends != null && rows[r].Length > 3) dividends[d] += Number(rows[r][3]);
