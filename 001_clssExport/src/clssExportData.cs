@@ -230,9 +230,8 @@ namespace clssExport
 
                 float[][] r = ft.DivAdjPrices(ticker.ToArray());
 
-                // The wide format runs from intstart to the last market day the database has and
-                // ignores intend, so its row count depends on the database rather than the caller.
-                for (int dd = intstart; dd <= ft.MaxNumDays(); dd++)
+                // The wide format runs from intstart to intend, a row a market day.
+                for (int dd = intstart; dd <= intend; dd++)
                 {
                     sb.AppendLine();
                     sb.Append(ft.MarketDay2Date(dd) + ",");
@@ -271,10 +270,10 @@ namespace clssExport
                 for (int i = 0; i <= ticker.Count - 1; i++)
                 {
                     sb = new StringBuilder();
-                    // The indexer throws KeyNotFoundException if the service returned no entry for
-                    // this ticker, so every requested symbol must be present in the cache after
-                    // loadcache.
-                    float[] r = cache_divadj[ticker[i]].prices;
+                    // The cache is keyed by the symbol as getDICEArray sent it, trimmed and without
+                    // ampersands. The indexer throws KeyNotFoundException if the service returned no
+                    // entry for this ticker.
+                    float[] r = cache_divadj[ticker[i].Trim().Replace("&", "")].prices;
 
                     for (int dd = intstart; dd <= intend; dd++)
                     {
@@ -419,7 +418,8 @@ namespace clssExport
             byte[] bytes = Encoding.UTF8.GetBytes(strjson);
             // The full JSON body must be written before GetResponse is called, because that call
             // sends the request.
-            request.GetRequestStream().Write(bytes, 0, (int)bytes.Length);
+            using (var requestStream = request.GetRequestStream())
+                requestStream.Write(bytes, 0, (int)bytes.Length);
             //End
 
             try

@@ -48,7 +48,7 @@ namespace clssLightningJsonAPI
                 List<string> headers = new List<string>();
                 headers.Add("appid:" + appid);
                 headers.Add("token:" + token);
-                rqst_str = @base + "/Family/?s=" + strFamilyName;
+                rqst_str = @base + "Family/?s=" + Uri.EscapeDataString(strFamilyName);
                 sir = (clssLightningJsonAPI.SearchItemResponse)(makecalljson(ref rqst_str, sir, headers));
                 foreach (clssLightningJsonAPI.searchitem aitem in sir.lstSeachItems)
                 {
@@ -80,7 +80,7 @@ namespace clssLightningJsonAPI
                 }
                 if (IsFound)
                 {
-                    rqst_str = @base + "/family/" + strFamilyName;
+                    rqst_str = @base + "family/" + Uri.EscapeDataString(strFamilyName);
                     batch = (clssLightningJsonAPI.FTFamily)(makecalljson(ref rqst_str, batch, headers));
                 }
                 else
@@ -122,12 +122,13 @@ namespace clssLightningJsonAPI
             
             try
             {
-                var response = (HttpWebResponse)req.GetResponse();
-                var responseStream = response.GetResponseStream();
-                var deserializer = new DataContractJsonSerializer(_type.GetType());
-                object deserialized = deserializer.ReadObject(responseStream);
-                responseStream.Close();
-                aFT = deserialized;
+                using (var response = (HttpWebResponse)req.GetResponse())
+                using (var responseStream = response.GetResponseStream())
+                {
+                    var deserializer = new DataContractJsonSerializer(_type.GetType());
+                    object deserialized = deserializer.ReadObject(responseStream);
+                    aFT = deserialized;
+                }
             }
             catch (Exception ex)
             {

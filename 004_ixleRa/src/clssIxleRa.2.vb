@@ -80,7 +80,7 @@ Partial Public Class clssIxleRa
             RSIArray(0) = -6
             Return RSIArray
         End If
-        For daycounter = startday To (startday + RSI)
+        For daycounter = startday To (startday + RSI - 1)
             difference = prices(daycounter) - prices(daycounter + 1)
             If difference > 0 Then
                 SumofGains = SumofGains + difference
@@ -110,10 +110,9 @@ Partial Public Class clssIxleRa
                 AvgLoses(daycounter) = (((AvgLoses(daycounter - 1) * (RSI - 1)) + 0) / RSI)
                 AvgGains(daycounter) = (((AvgGains(daycounter - 1) * (RSI - 1)) + 0) / RSI)
             End If
-            ' A zero average gain is replaced by 1 before the division, so RSI = 100 - 100 / (RS +
-            ' 1) never divides by zero.
-            If AvgGains(daycounter) = 0 Then AvgGains(daycounter) = 1
-            RSIArray(daycounter) = CSng(100 - (100 / ((AvgLoses(daycounter) / AvgGains(daycounter)) + 1)))
+            ' RSI = 100 - 100 / (RS + 1), written as 100 * rises / (rises + drops), so a stretch with
+            ' no drops gives 100 and one with no moves at all stays 0.
+            If AvgGains(daycounter) + AvgLoses(daycounter) <> 0 Then RSIArray(daycounter) = CSng(100 * AvgLoses(daycounter) / (AvgGains(daycounter) + AvgLoses(daycounter)))
         Next daycounter
         ' Within the range, a computed RSI of exactly 0 is never returned; it is reported as 1.
         For daycounter = startday To enddate
@@ -204,6 +203,8 @@ Partial Public Class clssIxleRa
         Dim percentchangeriskfree As Double = (vmmxxPricesArray(maxnumdays) - vmmxxPricesArray(startday)) / vmmxxPricesArray(startday)
         ' This is scaled by 100 the same way Beta scales it, so the two results stay consistent.
         Dim local_beta As Single = betaLocal(prices, basis, corrlen, startday, maxnumdays) / 100
+        ' The beta helper's -999900 error is passed on as alpha's own.
+        If local_beta = -9999 Then Return -999900
         ' Return of the security minus the return that beta predicts above the risk-free series.
         ' For example, with a security return of 0.10, a risk-free return of 0.02, a beta of 1.2
         ' and a basis return of 0.08, this gives 0.10 - (0.02 + 1.2 * 0.06) = 0.008.
@@ -271,6 +272,8 @@ Partial Public Class clssIxleRa
         Dim MiddleBBand() As Single = simpleLocal(CType(prices, Single()), intMALength, startday, maxnumdays)
         Dim upper() As Single = simpleLocal(CType(prices, Single()), intMALength, startday, maxnumdays)
         Dim lower() As Single = simpleLocal(CType(prices, Single()), intMALength, startday, maxnumdays)
+        ' simpleLocal reports an error as a one-element array, passed on as the middle band.
+        If MiddleBBand.Count = 1 Then Return New BollBands With {.middle = MiddleBBand}
         Dim maSD(lower.Count - 1) As Single
         For counter = (1 + intMALength) To maSD.Count - 1
             maSD(counter) = Variance(prices, counter - intMALength, counter)

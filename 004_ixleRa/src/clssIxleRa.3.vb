@@ -17,8 +17,9 @@ Partial Public Class clssIxleRa
         If token = "" Then   'We CheckToken to use next available token...
             CheckErrorsFromWS("-5500000", "str")  'No Token available. 
         End If
-        ' Nothing as the price input returns the -1500000 error value instead of a statistic.
+        ' Nothing as the price or basis input returns the -1500000 error value instead of a statistic.
         If vPrices Is Nothing Then Return -1500000
+        If vBasis Is Nothing Then Return -1500000
         If vPrices.GetType.ToString = "System.String" Then
             ' vPrices is ByRef, so the caller's variable now holds the fetched price array
             ' instead of the symbol string.
@@ -51,23 +52,26 @@ Partial Public Class clssIxleRa
         If maxnumdays < 1 Then
             Return -999900
         End If
-        Dim relsum(maxnumdays) As Single
-        For x = startday To maxnumdays
-            relsum(x) = prices(x) * predicted(x)
+        ' R squared is the square of the correlation of the two series' daily relative returns; a
+        ' day whose earlier price is zero in either series is left out.
+        Dim n As Integer = 0
+        Dim sumx, sumy, sumxx, sumyy, sumxy As Double
+        For x = startday + 1 To maxnumdays
+            If prices(x - 1) <> 0 And predicted(x - 1) <> 0 Then
+                Dim rx As Double = prices(x) / prices(x - 1) - 1
+                Dim ry As Double = predicted(x) / predicted(x - 1) - 1
+                n += 1
+                sumx += rx
+                sumy += ry
+                sumxx += rx * rx
+                sumyy += ry * ry
+                sumxy += rx * ry
+            End If
         Next
-        'result is rel^2
-        Dim rel(maxnumdays) As Single
-        For x = startday To maxnumdays
-            rel(x) = Pow(rel(x), 2)
-        Next
-
-        ' Total relative change over the range. For example, 100 rising to 110 gives 0.1.
-        Dim meanx As Double = (prices(maxnumdays) - prices(startday)) / prices(startday)
-        Dim meany As Double = (predicted(maxnumdays) - predicted(startday)) / predicted(startday)
-        Dim stddevx As Double = SDLocal(prices, startday, maxnumdays)
-        Dim stddevy As Double = SDLocal(predicted, startday, maxnumdays)
-        Dim result = (meanx - meany * stddevx / stddevy)
-        Return (result)
+        Dim varx As Double = n * sumxx - sumx * sumx
+        Dim vary As Double = n * sumyy - sumy * sumy
+        If varx <= 0 Or vary <= 0 Then Return -999900
+        Return (n * sumxy - sumx * sumy) ^ 2 / (varx * vary)
     End Function
     ''' <summary>
     ''' Standard Deviation - Daily volatility, for the given start and end date, of adjusted prices.
@@ -410,11 +414,11 @@ Partial Public Class clssIxleRa
         ' Steps in blocks of corlimit days and takes each series' relative return over the
         ' block. For example, corlimit 3 from day 1 to day 10 uses days 1→4, 4→7 and 7→10.
         For i = startday To maxnumdays - corlimit Step corlimit
-            '  if division by zero is possible with prices, return error
-            If cor(i + corlimit) = 0 Then
+            '  if division by zero is possible with prices, or a block ends without a price, return error
+            If cor(i) = 0 Or cor(i + corlimit) = 0 Then
                 Return -999.99
             End If
-            If prices(i + corlimit) = 0 Then
+            If prices(i) = 0 Or prices(i + corlimit) = 0 Then
                 Return -999.99
             End If
             relativeReturnCor = (cor(i + corlimit) - cor(i)) / cor(i)
@@ -424,11 +428,11 @@ Partial Public Class clssIxleRa
             sumSquareDiff1 += relativeReturnCor * relativeReturnCor
             sumSquareDiff2 += relativeReturnPrice * relativeReturnPrice
             crossProductSum += relativeReturnCor * relativeReturnPrice
+            countSum += 1
         Next
 
-        ' n for the variance terms is the number of days in the range, not the number of
-        ' blocks.
-        corlimitnum = maxnumdays - startday + 1
+        ' n for the variance terms is the number of blocks.
+        corlimitnum = countSum
         If corlimitnum = 0 Then Return -999.99
         '  calculate variance for price 1 and price 2
         Dim variance1 As Single = sumSquareDiff1 - corrMean * corrMean / corlimitnum

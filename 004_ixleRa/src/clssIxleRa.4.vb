@@ -226,7 +226,8 @@ Partial Public Class clssIxleRa
             ' Results come back in the order of lstYIeldTicksToDownload, so tmp(i) belongs to its
             ' i-th ticker.
             Dim tmp() As Single = CType(Make_POST2("Yield1Y", token, Nothing, EndDate, Nothing, String.Join("|", lstYIeldTicksToDownload), Nothing, {1.0F}), Single())
-            If tmp(0) = -9000000.0 Then tmp = Yield1Y(strSym2, EndDate)
+            ' The retry marker repeats the same request once.
+            If tmp(0) = -9000000.0 Then tmp = CType(Make_POST2("Yield1Y", token, Nothing, EndDate, Nothing, String.Join("|", lstYIeldTicksToDownload), Nothing, {1.0F}), Single())
             SyncLock yield_Cache
                 For i As Integer = 0 To CType(lstYIeldTicksToDownload.Count - 1, Integer)
                     ' The lock was released during the download, so another thread may have added
@@ -312,7 +313,8 @@ Partial Public Class clssIxleRa
 
         If lst.Count > 0 Then
             Dim tmp() As Single = CType(Make_POST3(token, "SharesOutstanding3", lst.ToArray, {0.0F}, GlobalAppID), Single())
-            If tmp(0) = -9000000.0 Then tmp = SharesOutstanding(_strsym)
+            ' The retry marker repeats the same request once.
+            If tmp(0) = -9000000.0 Then tmp = CType(Make_POST3(token, "SharesOutstanding3", lst.ToArray, {0.0F}, GlobalAppID), Single())
             SyncLock shrsOutstanding_Cache
                 For i As Integer = 0 To lst.Count - 1
                     Dim tmplocal As clssShrsOut_cache = Nothing
@@ -414,7 +416,7 @@ Partial Public Class clssIxleRa
 
         ' Format "B" returns "price|date", "D" only the date, anything else only the price. A
         ' highest price found on several days reports the earliest of them.
-        If x Is Nothing OrElse x.Count < 0 Then Return -999
+        If x Is Nothing OrElse x.Count < 1 Then Return -999
         If format = "B" Then
             Return CType(x(0).val, String) + "|" + CType(MarketDay2Date(x(0).dte), String)
         ElseIf format = "D" Then

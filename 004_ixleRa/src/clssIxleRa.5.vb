@@ -28,7 +28,7 @@ Partial Public Class clssIxleRa
 
         lst = (From x In lst Order By x.val).ToList
 
-        If lst Is Nothing OrElse lst.Count < 0 Then
+        If lst Is Nothing OrElse lst.Count < 1 Then
             Return -999
         ElseIf format = "B" Then
             Return lst(0).val & "|" & MarketDay2Date(lst(0).dte)
@@ -252,6 +252,8 @@ ExitBlock:
 
 
         Dim strVDay As String = vDay
+        ' The documented year interval "Y" is DateAdd's "yyyy"; DateAdd's own "y" is a day of the year.
+        If interval.Trim.ToUpper = "Y" Then interval = "yyyy"
 
         Select Case interval.Trim().ToUpper()
             Case "D"
@@ -438,10 +440,9 @@ ExitBlock:
 
             Dim res() As Integer = Make_POST3(Me.token, "StartMarketDay3", q.ToArray(), New Integer() {1}, Me.GlobalAppID)
             CheckErrorsFromWS(res, "str")
-            ' When the first returned value is -9000000, the lookup is run again for the full
-            ' ticker list.
+            ' When the first returned value is -9000000, the same lookup is repeated once.
             If res(0) = -9000000 Then
-                res = StartMarketDay(_strsym)
+                res = Make_POST3(Me.token, "StartMarketDay3", q.ToArray(), New Integer() {1}, Me.GlobalAppID)
             End If
 
             ' Cache reads and writes lock on the cache object itself.

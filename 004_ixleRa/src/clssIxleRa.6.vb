@@ -30,7 +30,8 @@ Partial Public Class clssIxleRa
             ' The tickers go to the service as one pipe-joined string, and each reply element is
             ' matched by position to the same index in list.
             Dim tmp As String() = Make_POST2("RelIndex", token, Nothing, Nothing, Nothing, String.Join("|", list), Nothing, {"1"})
-            If tmp(0) = "-9000000" Then tmp = RelIndex(x)
+            ' The retry marker repeats the same request once.
+            If tmp(0) = "-9000000" Then tmp = Make_POST2("RelIndex", token, Nothing, Nothing, Nothing, String.Join("|", list), Nothing, {"1"})
 
             SyncLock relIndex_cache
                 For i = 0 To list.Count - 1
@@ -189,8 +190,9 @@ Partial Public Class clssIxleRa
 
                 s1 = Make_POST3(token, "SymName3", strSym_List.ToArray, s1, GlobalAppID)
 
+                ' The retry marker repeats the same request once.
                 If s1(0) = "-9000000" Then
-                    s1 = SymName(s)
+                    s1 = Make_POST3(token, "SymName3", strSym_List.ToArray, s1, GlobalAppID)
                 End If
 
 
@@ -392,15 +394,16 @@ Partial Public Class clssIxleRa
         End If
 
         Try
-            Dim objResponse As HttpWebResponse = objRequest.GetResponse
-            Dim resp As Stream = objResponse.GetResponseStream
-            ' The runtime type of _type picks the JSON contract that the response is read into.
-            Dim test = New Runtime.Serialization.Json.DataContractJsonSerializer(_type.GetType).ReadObject(resp)
+            Using objResponse As HttpWebResponse = objRequest.GetResponse
+                Dim resp As Stream = objResponse.GetResponseStream
+                ' The runtime type of _type picks the JSON contract that the response is read into.
+                Dim test = New Runtime.Serialization.Json.DataContractJsonSerializer(_type.GetType).ReadObject(resp)
 
 
-            resp.Close()
+                resp.Close()
 
-            Return test
+                Return test
+            End Using
         Catch ex As Exception
             Return CheckErrorFromDLL(ex, _type)
         End Try
@@ -466,21 +469,22 @@ Partial Public Class clssIxleRa
 
         Try
 
-            Dim objResponse As HttpWebResponse = objRequest.GetResponse
-            Dim resp As Stream = objResponse.GetResponseStream
+            Using objResponse As HttpWebResponse = objRequest.GetResponse
+                Dim resp As Stream = objResponse.GetResponseStream
 
-            Dim serializer As New DataContractSerializer(_type.GetType)
+                Dim serializer As New DataContractSerializer(_type.GetType)
 
-            Dim customQuotas = New XmlDictionaryReaderQuotas()
-            ' A string element longer than 100000 characters makes ReadObject throw, and that path
-            ' goes to CheckErrorFromDLL.
-            customQuotas.MaxStringContentLength = 100000
+                Dim customQuotas = New XmlDictionaryReaderQuotas()
+                ' A string element longer than 100000 characters makes ReadObject throw, and that path
+                ' goes to CheckErrorFromDLL.
+                customQuotas.MaxStringContentLength = 100000
 
-            Dim test = serializer.ReadObject(XmlDictionaryReader.CreateTextReader(resp, customQuotas))
+                Dim test = serializer.ReadObject(XmlDictionaryReader.CreateTextReader(resp, customQuotas))
 
-            resp.Close()
+                resp.Close()
 
-            Return test
+                Return test
+            End Using
         Catch ex As Exception
             Return CheckErrorFromDLL(ex, _type)
         End Try
@@ -529,7 +533,7 @@ Partial Public Class clssIxleRa
             ' A value that is not a Single array is written as text into symPrices; this is where
             ' the RelIndex call sends its pipe-joined tickers.
             Dim t As String = vPrices
-            s = s & "<symPrices>" & t & "</symPrices>"
+            s = s & "<symPrices>" & System.Security.SecurityElement.Escape(t) & "</symPrices>"
         End If
 
         If vBasis IsNot Nothing AndAlso vBasis.GetType.ToString = "System.Single[]" Then
@@ -551,7 +555,7 @@ Partial Public Class clssIxleRa
             s = s & "</ArrayBasis>"
         Else
             Dim t As String = vBasis
-            s = s & "<symBasis>" & t & "</symBasis>"
+            s = s & "<symBasis>" & System.Security.SecurityElement.Escape(t) & "</symBasis>"
         End If
 
 
@@ -572,26 +576,28 @@ Partial Public Class clssIxleRa
         objRequest.ContentLength = byteArray.Length
 
         Try
-            Dim requestStream As Stream = objRequest.GetRequestStream()
-            requestStream.Write(byteArray, 0, byteArray.Length)
+            Using requestStream As Stream = objRequest.GetRequestStream()
+                requestStream.Write(byteArray, 0, byteArray.Length)
+            End Using
 
-            Dim objResponse As HttpWebResponse = objRequest.GetResponse
-            Dim Response As Stream = objResponse.GetResponseStream
+            Using objResponse As HttpWebResponse = objRequest.GetResponse
+                Dim Response As Stream = objResponse.GetResponseStream
 
-            Dim iserializer As New DataContractSerializer(_type.GetType)
+                Dim iserializer As New DataContractSerializer(_type.GetType)
 
-            Dim customQuotas = New XmlDictionaryReaderQuotas()
-            ' Quotas are raised to Integer.MaxValue so that long replies are not cut off by the
-            ' reader's limits.
-            customQuotas.MaxStringContentLength = Integer.MaxValue
-            customQuotas.MaxArrayLength = Integer.MaxValue
-            Dim reader = XmlDictionaryReader.CreateTextReader(Response, customQuotas)
+                Dim customQuotas = New XmlDictionaryReaderQuotas()
+                ' Quotas are raised to Integer.MaxValue so that long replies are not cut off by the
+                ' reader's limits.
+                customQuotas.MaxStringContentLength = Integer.MaxValue
+                customQuotas.MaxArrayLength = Integer.MaxValue
+                Dim reader = XmlDictionaryReader.CreateTextReader(Response, customQuotas)
 
-            Dim t = iserializer.ReadObject(reader)
+                Dim t = iserializer.ReadObject(reader)
 
-            Response.Close()
+                Response.Close()
 
-            Return t
+                Return t
+            End Using
         Catch ex As Exception
             Return CheckErrorFromDLL(ex, _type)
         End Try
@@ -629,25 +635,28 @@ Partial Public Class clssIxleRa
             'add content length of byte array
             request.ContentLength = myByteArray.Length
             'write to request stream
-            request.GetRequestStream().Write(myByteArray, 0, myByteArray.Length)
+            Using requestStream As Stream = request.GetRequestStream()
+                requestStream.Write(myByteArray, 0, myByteArray.Length)
+            End Using
 
             'Get Response
-            Dim objResponse As HttpWebResponse = request.GetResponse
-            Dim resp As Stream = objResponse.GetResponseStream
+            Using objResponse As HttpWebResponse = request.GetResponse
+                Dim resp As Stream = objResponse.GetResponseStream
 
-            Dim serializer As New DataContractSerializer(expectedType.GetType)
+                Dim serializer As New DataContractSerializer(expectedType.GetType)
 
-            Dim customQuotas = New XmlDictionaryReaderQuotas()
-            customQuotas.MaxStringContentLength = Integer.MaxValue
-            customQuotas.MaxArrayLength = Integer.MaxValue
-            Dim reader = XmlDictionaryReader.CreateTextReader(resp, customQuotas)
+                Dim customQuotas = New XmlDictionaryReaderQuotas()
+                customQuotas.MaxStringContentLength = Integer.MaxValue
+                customQuotas.MaxArrayLength = Integer.MaxValue
+                Dim reader = XmlDictionaryReader.CreateTextReader(resp, customQuotas)
 
 
-            Dim test = serializer.ReadObject(reader)
+                Dim test = serializer.ReadObject(reader)
 
-            resp.Close()
+                resp.Close()
 
-            Return test
+                Return test
+            End Using
         Catch ex As Exception
             ' Errors are reported against an empty Single array, whatever expectedType was.
             Return CheckErrorFromDLL(ex, empty)

@@ -88,6 +88,7 @@ Partial Public Class clssIxleRa
     Protected Friend ErrorDesript(-1) As String
     Private ErrorCodesStr(-1) As String
     Private ErrorCodesNum(-1) As String
+    Private ReadOnly ErrorCodesLock As New Object
     Private UrlCodes As New List(Of URLDecode)
 
     Private GlobalAcctNum As String = ""
@@ -243,7 +244,8 @@ Partial Public Class clssIxleRa
     ''' </summary>
     Private Sub FormatErrorCodes(ByVal ErrorCodes() As String)
         Try
-            SyncLock ErrorCodesNum
+            ' The arrays are replaced below, so the lock is taken on an object that stays the same.
+            SyncLock ErrorCodesLock
                 SyncLock ErrorCodesStr
                     SyncLock ErrorDesript
                         ReDim ErrorCodesNum(Count(ErrorCodes) - 1)
@@ -286,9 +288,9 @@ Partial Public Class clssIxleRa
     ''' Loads the error table on first use; a reply of 10 lines or fewer counts as failure. A result
     ''' that matches no code returns quietly, which is how ordinary data passes through. A matched
     ''' code throws, except "-5500000", which signs in again with the stored credentials and
-    ''' returns.
+    ''' returns with result set to the "-9000000" retry marker.
     ''' </summary>
-    Private Sub CheckErrorsFromWS(ByVal result As Object, ByVal _type As String)
+    Private Sub CheckErrorsFromWS(ByRef result As Object, ByVal _type As String)
         If ErrorCodesStr Is Nothing OrElse Count(ErrorCodesStr) < 10 Then
             Try
                 Dim funct As String = base & "GetErrorCodes"
@@ -341,7 +343,7 @@ Partial Public Class clssIxleRa
         If vdbInt <> -1 Then
             If ErrorCodesStr(vdbInt) = "-5500000" Then
                 ' A failed re-sign-in is reported as "-5000000" and throws from the nested call.
-                If DBOpen(GlobalAcctNum, GlobalPassword, GlobalAppID) <> 1 Then CheckErrorsFromWS("-5000000", _type)
+                If DBOpen(GlobalAcctNum, GlobalPassword, GlobalAppID) <> 1 Then CheckErrorsFromWS("-5000000", "str")
                 Select Case _type
                     Case "str"
                         result = "-9000000"

@@ -216,9 +216,8 @@ End Class
 
         Try
 
-            Using Registry.LocalMachine
-                ' use CreateSubKey for RW
-                Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Cryptography")
+            ' use CreateSubKey for RW
+            Using localMachine As RegistryKey = Registry.LocalMachine, key As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Cryptography")
                 'the 32-bit view in Windows 7 is: 
                 'HKEY_LOCAL_MACHINE\Software\Wow6432Node\Microsoft\Cryptography
                 ' if the value is non-existent 

@@ -130,7 +130,7 @@ Partial Public Class clssIxleRa
                         'URL CODES
                         Dim urlCodeLines() As String = CType(make_call2([base] & "GetURLcodes/" + token + "," + GlobalAppID, _
                             New String() {""}), String())
-                        Call CheckErrorsFromWS(token, "str()")
+                        Call CheckErrorsFromWS(urlCodeLines, "str()")
                         For Each symbol As String In urlCodeLines
                             Dim temp As New URLDecode
                             ' Each line is read as old,new. Because First and Last are used, a
@@ -279,7 +279,8 @@ Partial Public Class clssIxleRa
             'write 72 byte description
             FamDesc = FamDesc & " " & DateTime.Now.ToShortDateString.ToString
             FamDesc = FamDesc.PadRight(72)
-            sw.BaseStream.Write(Encoding.UTF8.GetBytes(FamDesc), 0, Encoding.UTF8.GetBytes(FamDesc).Length)
+            ' Only the first 72 bytes are written, since the date can take the description past 72.
+            sw.BaseStream.Write(Encoding.UTF8.GetBytes(FamDesc), 0, 72)
             'write size
             byteArray = BitConverter.GetBytes(nList.Count)
             ' BitConverter writes the count as a 32-bit integer in machine byte order.
@@ -366,23 +367,24 @@ Partial Public Class clssIxleRa
             os.Write(bytes, 0, bytes.Length)
             os.Close()
             'get response
-            Dim resp As HttpWebResponse = req.GetResponse()
-            Dim responseStream As System.IO.Stream = resp.GetResponseStream()
-            Dim serializer2 As System.Runtime.Serialization.DataContractSerializer = New System.Runtime.Serialization.DataContractSerializer(expectedType.GetType)
-            ' Raising the quotas to Integer.MaxValue keeps the reader from rejecting long strings
-            ' and large arrays such as full price histories.
-            Dim quotas = New XmlDictionaryReaderQuotas()
-            quotas.MaxStringContentLength = Integer.MaxValue
-            quotas.MaxArrayLength = Integer.MaxValue
-            Dim xdr = XmlDictionaryReader.CreateTextReader(responseStream, quotas)
-            Dim returnobj = serializer2.ReadObject(xdr)
-            responseStream.Close()
-            Return returnobj
+            Using resp As HttpWebResponse = req.GetResponse()
+                Dim responseStream As System.IO.Stream = resp.GetResponseStream()
+                Dim serializer2 As System.Runtime.Serialization.DataContractSerializer = New System.Runtime.Serialization.DataContractSerializer(expectedType.GetType)
+                ' Raising the quotas to Integer.MaxValue keeps the reader from rejecting long strings
+                ' and large arrays such as full price histories.
+                Dim quotas = New XmlDictionaryReaderQuotas()
+                quotas.MaxStringContentLength = Integer.MaxValue
+                quotas.MaxArrayLength = Integer.MaxValue
+                Dim xdr = XmlDictionaryReader.CreateTextReader(responseStream, quotas)
+                Dim returnobj = serializer2.ReadObject(xdr)
+                responseStream.Close()
+                Return returnobj
+            End Using
 
         Catch ex As Exception
-            ' Any failure, from serialization to a network error, yields Nothing instead of an
-            ' exception, so callers must be ready for Nothing.
-            Return Nothing
+            ' Any failure, from serialization to a network error, is passed on to the caller
+            ' with its own message.
+            Throw
         End Try
 
     End Function

@@ -1,7 +1,7 @@
 // Stand-in for the market-data web services that clssIxleRa (/service1/), dllJsonAPI and
 // clssExportData (/v1/) call, which can't be had here. It serves the sample data of its data folder
 // over HttpListener on 127.0.0.1, in the wire formats that those clients read. Sign-in is a plain
-// stand-in: any non-empty account and password get a token.
+// stand-in: any non-empty account and password get a token, which the family calls check.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -74,6 +74,8 @@ namespace MarketData
             int slash = path.IndexOf('/');
             string method = (slash < 0 ? path : path.Substring(0, slash)).ToLower();
             string[] args = slash < 0 ? new string[0] : path.Substring(slash + 1).Split(',').Select(Uri.UnescapeDataString).ToArray();
+            // The family calls check their token: an unknown one is not signed in.
+            if (method.StartsWith("famil")) lock (tokens) if (!tokens.Contains(args[0])) return Xml("-5500000");
             switch (method)
             {
                 case "geterrorcodes": return Xml(ErrorCodes);

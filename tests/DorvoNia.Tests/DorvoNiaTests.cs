@@ -11,7 +11,7 @@ namespace DorvoNia.Tests
 {
     /// <summary>
     /// Runs the built DorvoNia.exe under mono against the market-data stand-in on the tests' own data:
-    /// family "ALL - ETF" (FT) holds AAA and BBB, "My Picks" (USER, key U1) AAA and VMMXX. AAA closes
+    /// family "ALL - ETF" (FT) holds AAA and BBB, "My Picks" (USER, key U1) AAA and " VMMXX". AAA closes
     /// 100 on 2019-12-31 (98 after the dividend of 2 on 2020-03-02, when it closes 104) and 110 from
     /// 2020-06-30; BBB 50 from 2020-01-02 and 60 from 2020-12-31.
     /// </summary>
@@ -76,7 +76,8 @@ namespace DorvoNia.Tests
             Assert.StartsWith("AAA," + new DateTime(2020, 1, 6), lines[3]);
 
             Run("-export", "-a", "demo", "-p", "demo", "-k", "demo", "-o", "user.csv", "-f", "my picks", "-s", "2020-12-31", "-e", "2020-12-31");
-            Assert.Equal(new[] { "AAA,110", "VMMXX,1.02" }, Lines("user.csv").Skip(1).Select(l => l.Split(',')[0] + "," + l.Split(',')[2]));
+            // The family lists " VMMXX" with a space, which stays in the ticker column.
+            Assert.Equal(new[] { "AAA,110", " VMMXX,1.02" }, Lines("user.csv").Skip(1).Select(l => l.Split(',')[0] + "," + l.Split(',')[2]));
         }
 
         [Fact]

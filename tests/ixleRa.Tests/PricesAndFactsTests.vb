@@ -57,6 +57,9 @@ Public Class PricesAndFactsTests
     Public Sub FamiliesAndTheFamilyFile()
         Dim ft As clssIxleRa = SignedIn()
         Assert.Equal("AAA|BBB", ft.Family("ALL - ETF"))
+        ' A lapsed session signs in again and repeats the request.
+        ft.token = "expired"
+        Assert.Equal("My Picks", ft.Families("user"))
         Assert.Contains("-1500000", Assert.ThrowsAny(Of Exception)(Function() ft.Family("NONE")).Message)
         Assert.Equal("ALL - ETF", ft.Families("FT"))
         Assert.Equal("My Picks", ft.Families("user"))
@@ -68,6 +71,10 @@ Public Class PricesAndFactsTests
         Assert.Equal("MyFam   ", Text.Encoding.UTF8.GetString(bytes, 0, 8))
         Assert.Equal(2, BitConverter.ToInt32(bytes, 80))
         Assert.Equal("BBB".PadRight(19), Text.Encoding.UTF8.GetString(bytes, 135, 19))
+        ft.WriteFamily({"AAA", "BBB"}, folder, "Long", New String("d"c, 70))
+        bytes = IO.File.ReadAllBytes(IO.Path.Combine(folder, "Long.FAM"))
+        Assert.Equal(8 + 72 + 4 + 32 + 2 * 19, bytes.Count)
+        Assert.Equal(2, BitConverter.ToInt32(bytes, 80))
     End Sub
 
 End Class

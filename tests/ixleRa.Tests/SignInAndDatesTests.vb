@@ -39,6 +39,7 @@ Public Class SignInAndDatesTests
         Assert.Equal(ft.JD.Count - 1, ft.MaxNumDays())
         Assert.Equal(#9/30/2005#, ft.DateMath("m", -3, #12/31/2005#))
         Assert.Equal(#8/17/1992#, ft.DateMath("D", 1, "8/14/1992"))
+        Assert.Equal(#1/31/2006#, ft.DateMath("Y", 1, #1/31/2005#))
         Dim nextYear As New Date(Date.Today.Year + 1, 3, 1)
         While nextYear.DayOfWeek = DayOfWeek.Saturday OrElse nextYear.DayOfWeek = DayOfWeek.Sunday
             nextYear = nextYear.AddDays(1)

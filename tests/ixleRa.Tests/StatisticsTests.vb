@@ -40,7 +40,14 @@ Public Class StatisticsTests
         Assert.Equal(Sqrt(tail.Select(Function(v) (v - tail.Average) ^ 2).Average), ft.Variance(p, s, e), 3)
         Assert.Equal(1.0, ft.Correlation(p, c, 1, s, e), 4)
         Assert.Equal(2.0, ft.Beta(p, c, 1, s, e), 4)
-        Assert.Equal(-0.0199 + 2 * 0.00499375, ft.RSquared(p, c, s, e), 5)
+        Assert.Equal(1.0, ft.RSquared(p, c, s, e), 4)
+        ' Against d's returns 0, 0, 5%, 0 the four one-day blocks correlate by 1 / Sqrt(3).
+        Dim d As Single() = Series(100, 100, 105, 105)
+        Assert.Equal(1 / Sqrt(3), ft.Correlation(p, d, 1, s, e), 4)
+        Assert.Equal(1 / 3, ft.RSquared(p, d, s, e), 4)
+        ' A block that starts on a zero price is the -999.99 error, not a division by zero.
+        d(s) = 0
+        Assert.Equal(-9.9999, ft.Correlation(p, d, 1, s, e), 4)
         ' Drops from the running peak: 0, 0, 1 - 99/110, 1 - 108.9/110, 1 - 98.01/110, over 4.
         Dim ulcer As Double = Sqrt((0.1 ^ 2 + 0.01 ^ 2 + 0.109 ^ 2) / 4) * 100
         Assert.Equal(ulcer, ft.UlcerIndex(p, s, e), 3)
@@ -67,10 +74,12 @@ Public Class StatisticsTests
         ' Smoothing 3 weighs today by 2 / (3 + 1): 100, then 105, then 102.
         Assert.Equal({100.0F, 105.0F, 102.0F}, ft.MovingAvg(p, 3, s, s + 2).Skip(s).Take(3))
         Assert.Equal({100.0F, 105.0F, 104.5F}, ft.SimpleMovingAvg(p, 2, s, s + 2).Skip(s).Take(3))
-        ' The seed sums p(d) - p(d + 1) over s .. s + 2: drops 11, rises 10 + 9.9.
-        Assert.Equal(100 - 100 / (19.9 / 11 + 1), ft.RSI(p, 2, s, e)(s), 3)
+        ' The seed sums p(d) - p(d + 1) over s .. s + 1: rises 10, drops 11.
+        Assert.Equal(100 - 100 / (10 / 11 + 1), ft.RSI(p, 2, s, e)(s), 3)
+        Assert.Equal(100.0F, ft.RSI(Series(101, 102, 103, 104), 2, s, e)(e))
         Dim bands As clssIxleRa.BollBands = ft.Bollinger(p, 2, 2, s, e)
         Assert.Equal({104.5F, 115.5F, 93.5F}, {bands.middle(s + 2), bands.upper(s + 2), bands.lower(s + 2)})
+        Assert.Equal({-7.0F}, ft.Bollinger(p, e + 1, 2, s, e).middle)
         Assert.Equal({100.0F, 0.0F, 100.0F}, ft.Stochastic(p, 1, 1, 1, s, e).k.Skip(s + 1).Take(3))
     End Sub
 
