@@ -75,7 +75,7 @@ namespace MarketData
             string method = (slash < 0 ? path : path.Substring(0, slash)).ToLower();
             string[] args = slash < 0 ? new string[0] : path.Substring(slash + 1).Split(',').Select(Uri.UnescapeDataString).ToArray();
             // The family calls check their token: an unknown one is not signed in.
-            if (method.StartsWith("famil")) lock (tokens) if (!tokens.Contains(args[0])) return Xml("-5500000");
+            if (method == "family" || method == "families") lock (tokens) if (!tokens.Contains(args[0])) return Xml("-5500000");
             switch (method)
             {
                 case "geterrorcodes": return Xml(ErrorCodes);
