@@ -47,7 +47,7 @@ namespace DorvoNia
                 dolog("TorsaRia Data Export v" + version);
                 // With no arguments, or only "-help", usage is shown and nothing else runs. The
                 // "-help" check is case-sensitive.
-                if (((int)arg.Count<string>() == 0 || (int)arg.Count<string>() == 1 && Operators.CompareString(arg[0], "-help", false) == 0))
+                if ((arg.Count() == 0 || arg.Count() == 1 && Operators.CompareString(arg[0], "-help", false) == 0))
                 {
                     Module1.help();
                     return;
@@ -68,7 +68,6 @@ namespace DorvoNia
                     appid = Module1.ft.GlobalAppID,
                     token = Module1.ft.token
                 };
-                clssLightningJsonAPI.dllJsonAPI dllJsonAPI1 = dllJsonAPI;
                 // The start is converted only after SetupVariables, because that is where a
                 // missing -s gets its default.
                 Module1.intstart = Module1.ft.Date2MarketDay(Module1.start);
@@ -81,35 +80,35 @@ namespace DorvoNia
                 }
                 Module1.intend = Module1.ft.Date2MarketDay(Module1.dteend);
                 Module1.dolog("Download family data");
-                clssLightningJsonAPI.clssLightningJsonAPI.FTFamily fTFamily = dllJsonAPI1.Family(Module1.family);
+                clssLightningJsonAPI.clssLightningJsonAPI.FTFamily ftFamily = dllJsonAPI.Family(Module1.family);
                 // Tickers are read only when the family lookup returned no error; otherwise the
                 // family name is reported as invalid.
-                if (fTFamily.err == null)
+                if (ftFamily.err == null)
                 {
                     // The ticker string is split on commas with no trimming, so spaces around
                     // commas stay in the symbols.
-                    Module1.ticker = fTFamily.tickers.Split(new char[] { ',' }).ToList<string>();
+                    Module1.ticker = ftFamily.tickers.Split(new char[] { ',' }).ToList<string>();
                     Module1.dolog("Download prices");
                     Module1.dolog("Download name data");
-                    clssExport.clssExportData _clssExportDatum = new clssExport.clssExportData()
+                    clssExport.clssExportData exportData = new clssExport.clssExportData()
                     {
                         ft = Module1.ft,
                         exportkey = Module1.exportkey
                     };
                     // Log messages from the export object go through dolog, so they get the same
                     // timestamp and log buffering as messages from this module.
-                    _clssExportDatum.evt_log += new clssExport.clssExportData.evt_logEventHandler(Module1.dolog);
+                    exportData.evt_log += new clssExport.clssExportData.evt_logEventHandler(Module1.dolog);
                     if (Operators.CompareString(arg[0].Trim().ToUpper(), "-EXPORT", false) == 0)
                     {
                         // In -EXPORT mode the export object writes the output file itself; only
                         // -STATS writes the file here.
-                        _clssExportDatum.BuildDataExport(ticker, intstart, intend, fileformat, output);
+                        exportData.BuildDataExport(ticker, intstart, intend, fileformat, output);
                     }
                     else if (Operators.CompareString(arg[0].Trim().ToUpper(), "-STATS", false) == 0)
                     {
                         // The full argument array is passed on, so the stats builder can read any
                         // options of its own.
-                        sb = _clssExportDatum.BuildStatsExport(ticker.ToArray(), arg, intstart, intend);
+                        sb = exportData.BuildStatsExport(ticker.ToArray(), arg, intstart, intend);
                         Module1.dolog("Write data to file");
                         // StreamWriter replaces any existing output file rather than appending to
                         // it.
@@ -124,10 +123,9 @@ namespace DorvoNia
                     throw new Exception("Invalid familiy name: " + Module1.family);
                 }
             }
-            catch (Exception ex1)
+            catch (Exception e)
             {
-                ProjectData.SetProjectError(ex1);
-                Exception e = ex1;
+                ProjectData.SetProjectError(e);
                 Module1.dolog("!!!!ERROR: " + e.Message);
                 // The program waits for a keypress after an error, so the message stays visible in
                 // the console.
@@ -141,9 +139,9 @@ namespace DorvoNia
                 // only reach the console.
                 if (Operators.CompareString(Module1.loglocation, "", false) != 0)
                 {
-                    using (StreamWriter streamWriter1 = new StreamWriter(Module1.loglocation))
+                    using (StreamWriter logWriter = new StreamWriter(Module1.loglocation))
                     {
-                        streamWriter1.WriteLine(Module1.sblog.ToString());
+                        logWriter.WriteLine(Module1.sblog.ToString());
                     }
                 }
             }
@@ -153,10 +151,9 @@ namespace DorvoNia
         {
             try
             {
-                int num = (int)args.Count<string>() - 1;
                 // Every argument, values included, is tested as a flag, and a repeated flag keeps
                 // its last value. Flags match case-insensitively, so -A and -a are the same.
-                for (int i = 0; i <= num; i = checked(i + 1))
+                for (int i = 0; i <= args.Count() - 1; i++)
                 {
                     string upper = args[i].ToUpper();
                     if (Operators.CompareString(upper, "-a".ToUpper(), false) == 0)
@@ -164,41 +161,41 @@ namespace DorvoNia
                         // The value is the next argument. If a flag comes last, the index runs
                         // past the array, and the resulting exception is rethrown below as a
                         // parameter error.
-                        Module1.account = args[checked(i + 1)];
+                        Module1.account = args[i + 1];
                     }
                     else if (Operators.CompareString(upper, "-p".ToUpper(), false) == 0)
                     {
-                        Module1.pass = args[checked(i + 1)];
+                        Module1.pass = args[i + 1];
                     }
                     else if (Operators.CompareString(upper, "-f".ToUpper(), false) == 0)
                     {
-                        Module1.family = args[checked(i + 1)];
+                        Module1.family = args[i + 1];
                     }
                     else if (Operators.CompareString(upper, "-s".ToUpper(), false) == 0)
                     {
-                        Module1.start = args[checked(i + 1)];
+                        Module1.start = args[i + 1];
                     }
                     else if (Operators.CompareString(upper, "-e".ToUpper(), false) == 0)
                     {
-                        Module1.dteend = args[checked(i + 1)];
+                        Module1.dteend = args[i + 1];
                     }
                     else if (Operators.CompareString(upper, "-o".ToUpper(), false) == 0)
                     {
-                        Module1.output = args[checked(i + 1)];
+                        Module1.output = args[i + 1];
                     }
                     else if (Operators.CompareString(upper, "-x".ToUpper(), false) == 0)
                     {
                         // Conversions.ToInteger throws on non-numeric text, and that also surfaces
                         // as a parameter error.
-                        Module1.fileformat = Conversions.ToInteger(args[checked(i + 1)]);
+                        Module1.fileformat = Conversions.ToInteger(args[i + 1]);
                     }
                     else if (Operators.CompareString(upper, "-l".ToUpper(), false) == 0)
                     {
-                        Module1.loglocation = args[checked(i + 1)];
+                        Module1.loglocation = args[i + 1];
                     }
                     else if (Operators.CompareString(upper, "-k".ToUpper(), false) == 0)
                     {
-                        Module1.exportkey = args[checked(i + 1)];
+                        Module1.exportkey = args[i + 1];
                     }
                 }
                 // With VB string comparison a null compares equal to "". An empty argument such as
@@ -234,10 +231,9 @@ namespace DorvoNia
                     throw new Exception("export key parameter (-k) cannot be empty");
                 }
             }
-            catch (Exception ex1)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex1);
-                Exception ex = ex1;
+                ProjectData.SetProjectError(ex);
                 // Every failure here gets the "Parameter Error- " prefix before Main logs it.
                 throw new Exception(string.Concat("Parameter Error- ", ex.Message));
             }
