@@ -27,8 +27,7 @@ namespace clssExport
 
         public object initIxleRa(string account, string password, string appid)
         {
-            var result = ft.DBOpen(account, password, appid);
-            return result;
+            return ft.DBOpen(account, password, appid);
         }
 
 
@@ -292,38 +291,36 @@ namespace clssExport
         }
         private void loadcache(List<string> ticker)
         {
-            List<List<string>> lstDice24 = null;
-            lstDice24 = getDICEArray(ticker, 100);
+            List<List<string>> chunks = getDICEArray(ticker, 100);
 
             var opts = new ParallelOptions();
             opts.MaxDegreeOfParallelism = 10;
 
 
-            var cnt = lstDice24.Count;
+            var cnt = chunks.Count;
             int tracker = 0;
             // Up to ten chunks are downloaded at once. The tracker increment is not atomic, so
             // progress numbers can repeat or skip under parallel execution; they are for display
             // only.
-            Parallel.For(0, lstDice24.Count, opts, (i, loopstate) =>
+            Parallel.For(0, chunks.Count, opts, (i, loopstate) =>
             {
 
                 {
                     tracker += 1;
                     evt_log?.Invoke("Downloading data chunk " + tracker + " of " + cnt);
-                    var arr = lstDice24[i].ToArray();
-                    xDivAdjPrices(arr);
+                    cacheDivAdjPrices(chunks[i].ToArray());
                 }
             });
 
             tracker = 0;
-            Parallel.For(0, lstDice24.Count, opts, (i, loopstate) =>
+            Parallel.For(0, chunks.Count, opts, (i, loopstate) =>
             {
                 {
                     tracker += 1;
                     evt_log?.Invoke("Downloading Name chunk " + tracker + " of " + cnt);
                     // Converts each chunk but sends no request and stores nothing, so this pass
                     // only emits progress messages.
-                    lstDice24[i].ToArray();
+                    chunks[i].ToArray();
                 }
             });
 
@@ -331,13 +328,11 @@ namespace clssExport
         }
 
 
-        void xDivAdjPrices(string[] arrDiv)
+        void cacheDivAdjPrices(string[] arrDiv)
         {
-            string token = ft.token;
-            string gAppID = ft.GlobalAppID;
             List<string> header = new List<string>();
-            header.Add("token:" + token);
-            header.Add("appid:" + gAppID);
+            header.Add("token:" + ft.token);
+            header.Add("appid:" + ft.GlobalAppID);
             header.Add("Accepted-Encoding: gzip");
             header.Add("x-api-key:" + this.exportkey);
 
@@ -359,15 +354,15 @@ namespace clssExport
 
         public List<List<string>> getDICEArray(List<string> str, int diceNumber = 150)
         {
-            List<List<string>> LL = new List<List<string>>();
-            List<string> svmp = null;
+            List<List<string>> chunks = new List<List<string>>();
+            List<string> chunk = null;
 
 
 
             int i = 0;
             while (i <= str.Count - 1)
             {
-                svmp = new List<string>();
+                chunk = new List<string>();
                 int upper = i + diceNumber;
                 // The bound is inclusive, so each chunk holds up to diceNumber + 1 symbols before
                 // the next one starts; with 100 that gives 101 per chunk. The shared counter i
@@ -377,7 +372,7 @@ namespace clssExport
                     // Symbols are trimmed and stripped of ampersands before being sent, so the
                     // keys the service returns may differ from the untrimmed entries in the
                     // caller's list.
-                    svmp.Add(str[ii].Trim().Replace("&", ""));
+                    chunk.Add(str[ii].Trim().Replace("&", ""));
                     i++;
                     // Stops the last chunk as soon as the list runs out, so a count that is not a
                     // multiple of the chunk size ends with a shorter final chunk. An empty list
@@ -385,10 +380,10 @@ namespace clssExport
                     if (i == str.Count)
                         break;
                 }
-                LL.Add(svmp);
+                chunks.Add(chunk);
             }
 
-            return LL;
+            return chunks;
         }
 
 
@@ -419,7 +414,7 @@ namespace clssExport
             // The full JSON body must be written before GetResponse is called, because that call
             // sends the request.
             using (var requestStream = request.GetRequestStream())
-                requestStream.Write(bytes, 0, (int)bytes.Length);
+                requestStream.Write(bytes, 0, bytes.Length);
             //End
 
             try
@@ -430,8 +425,7 @@ namespace clssExport
                     JsonTextReader reader = new JsonTextReader(new StringReader(responsebody));
                     // The response is deserialized into the runtime type of resultobject, so
                     // callers have to pass a non-null instance of the expected type.
-                    resultobject = new JsonSerializer().Deserialize(reader, resultobject.GetType());
-                    result = resultobject;
+                    result = new JsonSerializer().Deserialize(reader, resultobject.GetType());
                 }
             }
             catch (Exception ex)
@@ -443,15 +437,5 @@ namespace clssExport
         }
 
 
-    }
-
-    class DataContractSerializer
-    {
-        private Type getType;
-
-        public DataContractSerializer(Type getType)
-        {
-            this.getType = getType;
-        }
     }
 }
