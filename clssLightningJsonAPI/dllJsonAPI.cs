@@ -38,9 +38,9 @@ namespace clssLightningJsonAPI
         /// </summary>
         public clssLightningJsonAPI.FTFamily Family(string strFamilyName)
         {
-            clssLightningJsonAPI.FTFamily aFTFamily = default(clssLightningJsonAPI.FTFamily);
+            clssLightningJsonAPI.FTFamily aFTFamily = null;
             clssLightningJsonAPI.FTFamily batch = new clssLightningJsonAPI.FTFamily();
-            bool IsFound = default(bool);
+            bool IsFound = false;
             try
             {
                 string rqst_str = null;
@@ -126,8 +126,7 @@ namespace clssLightningJsonAPI
                 using (var responseStream = response.GetResponseStream())
                 {
                     var deserializer = new DataContractJsonSerializer(_type.GetType());
-                    object deserialized = deserializer.ReadObject(responseStream);
-                    aFT = deserialized;
+                    aFT = deserializer.ReadObject(responseStream);
                 }
             }
             catch (Exception ex)
