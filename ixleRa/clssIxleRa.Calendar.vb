@@ -389,13 +389,6 @@ ExitBlock:
         If token = "" Then CheckErrorsFromWS(-5500000, "str")
 
 
-        Dim p_strsym() As String
-        ReDim p_strsym(0 To strSym.Count - 1)
-        Array.Copy(strSym, p_strsym, strSym.Count)
-
-
-        Dim result(-1) As clssStrtDate_cache
-
         Dim workout As New List(Of p_cache)
         For x = 0 To strSym.Count - 1
             Dim tmp As New p_cache
@@ -553,7 +546,6 @@ ExitBlock:
         Next
         Dim workin As New List(Of p_cache)
 
-        Dim tmp2 As New p_cache
         For i = 0 To strSym.Count - 1
             workin.Add(workout(i))
         Next

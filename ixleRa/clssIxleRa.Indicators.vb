@@ -269,9 +269,9 @@ Partial Public Class clssIxleRa
     ''' average once and sharing the array would move all three bands together.
     ''' </summary>
     Private Function bollingerLocal(ByRef prices() As Single, ByVal intMALength As Integer, ByVal SDLength As Integer, ByVal startday As Integer, ByVal maxnumdays As Integer) As Object
-        Dim MiddleBBand() As Single = simpleLocal(CType(prices, Single()), intMALength, startday, maxnumdays)
-        Dim upper() As Single = simpleLocal(CType(prices, Single()), intMALength, startday, maxnumdays)
-        Dim lower() As Single = simpleLocal(CType(prices, Single()), intMALength, startday, maxnumdays)
+        Dim MiddleBBand() As Single = simpleLocal(prices, intMALength, startday, maxnumdays)
+        Dim upper() As Single = simpleLocal(prices, intMALength, startday, maxnumdays)
+        Dim lower() As Single = simpleLocal(prices, intMALength, startday, maxnumdays)
         ' simpleLocal reports an error as a one-element array, passed on as the middle band.
         If MiddleBBand.Count = 1 Then Return New BollBands With {.middle = MiddleBBand}
         Dim maSD(lower.Count - 1) As Single
@@ -294,12 +294,12 @@ Partial Public Class clssIxleRa
         upper(0) = upper(1)
         lower(0) = lower(1)
         MiddleBBand(0) = MiddleBBand(1)
-        Dim Ban As New BollBands
-        Ban.lower = lower
-        Ban.upper = upper
-        Ban.middle = MiddleBBand
-        Ban.sd = maSD
-        Return Ban
+        Dim bands As New BollBands
+        bands.lower = lower
+        bands.upper = upper
+        bands.middle = MiddleBBand
+        bands.sd = maSD
+        Return bands
     End Function
 
     Function Stochastic(ByRef vPrices As Object, ByVal p1 As Integer, ByVal p2 As Integer, ByVal p3 As Integer, ByVal StartDate As Object, ByVal EndDate As Object) As clssStochastic
@@ -360,7 +360,6 @@ Partial Public Class clssIxleRa
             ' This is 100 times the ratio of the smoothed (close - low) to the smoothed (high -
             ' low), so it normally falls between 0 and 100.
             Dim localStoc As Single = 100 * longestK(daycounter) / longestK2(daycounter)
-            localStoc = localStoc
             StochD(daycounter) = localStoc
         Next daycounter
         localK = MovingAvg(StochD, p3, startday, endday)

@@ -22,13 +22,13 @@ Partial Public Class clssIxleRa
         For i = intS To intE
             Dim x As New maxdrawpair
             x.mktday = i
-            x.value = CType(vPrices.GetValue(i), Single)
+            x.value = vPrices(i)
             vMax.Add(x)
         Next
 
         vMax = (From uu In vMax Order By uu.value Descending Select uu).ToList
 
-        Dim p() As Single = CType(vPrices, Single())
+        Dim p() As Single = vPrices
         Dim _Highest As Single = 0
         Dim HighDte As Integer = -1
 
@@ -72,7 +72,7 @@ Partial Public Class clssIxleRa
         Dim res As Integer = -1
         ' Entries before loopstart are all dated on or before an earlier start. Since the start
         ' only grows, they can never qualify again and are skipped on the next call.
-        For i As Integer = loopstart To CType(p.Count - 1, Integer)
+        For i As Integer = loopstart To p.Count - 1
             If p(i).mktday > _start Then
                 res = p(i).mktday
                 Exit For
@@ -203,15 +203,15 @@ Partial Public Class clssIxleRa
         Dim lstYIeldTicksToDownload As New List(Of String)
         EndDate = Julian(EndDate)
 
-        Dim strSym2(CType(strSym.Count - 1, Integer)) As String
+        Dim strSym2(strSym.Count - 1) As String
         Array.Copy(strSym, strSym2, strSym2.Count)
-        For idx As Integer = 0 To CType(strSym2.Count - 1, Integer)
+        For idx As Integer = 0 To strSym2.Count - 1
             strSym2(idx) = strSym2(idx).Trim.ToUpper
         Next
 
-        Dim res(CType(strSym2.Count - 1, Integer)) As Single
+        Dim res(strSym2.Count - 1) As Single
         SyncLock yield_Cache
-            For idx As Integer = 0 To CType(strSym2.Count - 1, Integer)
+            For idx As Integer = 0 To strSym2.Count - 1
                 strSym2(idx) = CheckStrForRestrictions(strSym2(idx), False, True, True)
                 ' Cache keys are the upper-case ticker, "-", and the Julian end date, so the same
                 ' ticker is cached separately for each end date. Only blank tickers and tickers
@@ -229,7 +229,7 @@ Partial Public Class clssIxleRa
             ' The retry marker repeats the same request once.
             If tmp(0) = -9000000.0 Then tmp = CType(Make_POST2("Yield1Y", token, Nothing, EndDate, Nothing, String.Join("|", lstYIeldTicksToDownload), Nothing, {1.0F}), Single())
             SyncLock yield_Cache
-                For i As Integer = 0 To CType(lstYIeldTicksToDownload.Count - 1, Integer)
+                For i As Integer = 0 To lstYIeldTicksToDownload.Count - 1
                     ' The lock was released during the download, so another thread may have added
                     ' the key meanwhile. SortedList.Add throws on a duplicate key.
                     If yield_Cache.ContainsKey(lstYIeldTicksToDownload(i).Trim.ToUpper + "-" & EndDate) = False Then
@@ -246,7 +246,7 @@ Partial Public Class clssIxleRa
 
         SyncLock yield_Cache
             Dim tmplocal As clssYeild1Y_cache = Nothing
-            For idx As Integer = 0 To CType(strSym2.Count - 1, Integer)
+            For idx As Integer = 0 To strSym2.Count - 1
                 yield_Cache.TryGetValue(strSym2(idx) + "-" & EndDate, tmplocal)
                 If tmplocal IsNot Nothing Then
                     res(idx) = CType(tmplocal.Value, Single)
@@ -271,12 +271,10 @@ Partial Public Class clssIxleRa
     Public Function SharesOutstanding(ByVal strSym() As String) As Single()
         If token = "" Then CheckErrorsFromWS("-5500000", "str")
 
-        Dim strSym2(CType(strSym.Count - 1, Integer)) As String
-        Array.Copy(strSym, strSym2, strSym2.Count)
         Dim lst_strym As New List(Of p_cache)
 
 
-        For i As Integer = 0 To CType(strSym.Count - 1, Integer)
+        For i As Integer = 0 To strSym.Count - 1
             Dim tmp As New p_cache
             ' Rank holds the input position, so the final sort returns values in the caller's
             ' order.
@@ -286,14 +284,14 @@ Partial Public Class clssIxleRa
         Next
         Dim lst_strym2 As List(Of p_cache) = New List(Of p_cache)
 
-        For i As Integer = 0 To CType(lst_strym.Count - 1, Integer)
+        For i As Integer = 0 To lst_strym.Count - 1
             lst_strym2.Add(lst_strym(i))
         Next
 
         Dim lst_strym3 As List(Of p_cache) = New List(Of p_cache)
         If lst_strym2.Count > 0 Then
             Dim res2() As Single = CType(funds_sharesout((From x In lst_strym2 Select x.Ticker).ToArray), Single())
-            For i As Integer = 0 To CType(lst_strym2.Count - 1, Integer)
+            For i As Integer = 0 To lst_strym2.Count - 1
                 lst_strym2(i).ShrsOut = res2(i)
             Next
             lst_strym3.AddRange(lst_strym2)
@@ -306,7 +304,7 @@ Partial Public Class clssIxleRa
 
     Private Function funds_sharesout(ByVal _strsym() As String)
         Dim lst As New List(Of String)
-        Dim res(CType(_strsym.Count - 1, Integer)) As Single
+        Dim res(_strsym.Count - 1) As Single
 
         checkcache2(_strsym, lst, shrsOutstanding_Cache, True)
         trim_list(lst, _strsym)
@@ -335,7 +333,7 @@ Partial Public Class clssIxleRa
 
         End If
         SyncLock shrsOutstanding_Cache
-            For i As Integer = 0 To CType(_strsym.Count - 1, Integer)
+            For i As Integer = 0 To _strsym.Count - 1
                 Dim tmplocal As clssShrsOut_cache = Nothing
                 shrsOutstanding_Cache.TryGetValue(_strsym(i).ToUpper.Trim, tmplocal)
                 If tmplocal IsNot Nothing Then
