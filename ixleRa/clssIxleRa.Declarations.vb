@@ -114,7 +114,7 @@ Partial Public Class clssIxleRa
     ''' </summary>
     Private Function Validate_Number(ByRef str As String) As Boolean
         Try
-            Dim dbeStop As Int32 = CInt(str)
+            Dim number As Int32 = CInt(str)
             Return True
         Catch ex As System.Exception
             Return False
@@ -306,42 +306,42 @@ Partial Public Class clssIxleRa
                 Throw New ApplicationException("Timeout error on FT Lightning open. Please check your internet conntion or vist www.service.example for information on FT Lightning's servers.")
             End Try
         End If
-        Dim vdbInt As Int32 = -1
+        Dim errorIndex As Int32 = -1
         Select Case _type
             Case "str"
-                Dim str1 As String = result.ToString.Split("|").First
+                Dim code As String = result.ToString.Split("|").First
                 For i As Int32 = 0 To Count(ErrorCodesStr) - 1
-                    If str1.ToString = ErrorCodesStr(i) Then
-                        vdbInt = i
+                    If code.ToString = ErrorCodesStr(i) Then
+                        errorIndex = i
                         Exit For
                     End If
                 Next
             Case "str()"
                 For i As Int32 = 0 To Count(ErrorCodesStr) - 1
                     If result(0) = ErrorCodesStr(i) Then
-                        vdbInt = i
+                        errorIndex = i
                         Exit For
                     End If
                 Next
             Case "number"
                 For i As Int32 = 0 To Count(ErrorCodesStr) - 1
                     If result = ErrorCodesNum(i) Then
-                        vdbInt = i
+                        errorIndex = i
                         Exit For
                     End If
                 Next
             Case "number()"
                 For i As Int32 = 0 To Count(ErrorCodesStr) - 1
                     If result(0) = ErrorCodesNum(i) Then
-                        vdbInt = i
+                        errorIndex = i
                         Exit For
                     End If
                 Next
             Case Else
 
         End Select
-        If vdbInt <> -1 Then
-            If ErrorCodesStr(vdbInt) = "-5500000" Then
+        If errorIndex <> -1 Then
+            If ErrorCodesStr(errorIndex) = "-5500000" Then
                 ' A failed re-sign-in is reported as "-5000000" and throws from the nested call.
                 If DBOpen(GlobalAcctNum, GlobalPassword, GlobalAppID) <> 1 Then CheckErrorsFromWS("-5000000", "str")
                 Select Case _type
@@ -359,12 +359,12 @@ Partial Public Class clssIxleRa
         End If
 
 
-        If vdbInt <> -1 Then
+        If errorIndex <> -1 Then
             ' Text after the last "|" in the result is appended to the message as detail.
             If result.ToString.Split("|").Count > 1 Then
-                Throw New ApplicationException("Error " & ErrorCodesStr(vdbInt).ToString & ": " & ErrorDesript(vdbInt).ToString & "|" & result.ToString.Split("|").Last)
+                Throw New ApplicationException("Error " & ErrorCodesStr(errorIndex).ToString & ": " & ErrorDesript(errorIndex).ToString & "|" & result.ToString.Split("|").Last)
             Else
-                Throw New ApplicationException("Error " & ErrorCodesStr(vdbInt).ToString & ": " & ErrorDesript(vdbInt).ToString)
+                Throw New ApplicationException("Error " & ErrorCodesStr(errorIndex).ToString & ": " & ErrorDesript(errorIndex).ToString)
             End If
         End If
 
@@ -442,7 +442,6 @@ Partial Public Class clssIxleRa
     ''' adds it upper-cased. Empty symbols and decode errors are skipped.
     ''' </summary>
     Private Function checkcache(ByVal strsym() As String, ByVal List As List(Of String), ByVal cache As IEnumerable(Of Object), Optional ByVal decode As Boolean = True) As List(Of String)
-        Dim preCacheArr() As Object = {}
         Dim i As Int32 = 0
         SyncLock cache
             For i = 0 To strsym.Count - 1

@@ -83,62 +83,62 @@ Partial Public Class clssIxleRa
     ''' </summary>
     Public Function SymName(ByVal strSym() As String) As String()
 
-        Dim rc1 As New List(Of p_cache)
+        Dim tickers As New List(Of p_cache)
 
         For i = 0 To strSym.Count - 1
-            Dim jk As New p_cache
-            ' Rank records the input position, because the three parallel branches add to ps1 in
+            Dim item As New p_cache
+            ' Rank records the input position, because the three parallel branches add to named in
             ' no fixed order.
-            jk.Rank = i
-            jk.Ticker = strSym(i).ToUpper
-            rc1.Add(jk)
+            item.Rank = i
+            item.Ticker = strSym(i).ToUpper
+            tickers.Add(item)
         Next
 
-        Dim sc1 As New List(Of p_cache), fc1 As New List(Of p_cache), ic1 As New List(Of p_cache)
+        Dim plainTickers As New List(Of p_cache), rateTickers As New List(Of p_cache), parenTickers As New List(Of p_cache)
 
         For i = 0 To strSym.Count - 1
-            If rc1(i).Ticker.Contains("%") AndAlso IsNumeric(rc1(i).Ticker.Replace("%", "").Trim) Then
-                fc1.Add(rc1(i))
-            ElseIf rc1(i).Ticker.Contains("(") AndAlso rc1(i).Ticker.Contains(")") Then
-                ic1.Add(rc1(i))
+            If tickers(i).Ticker.Contains("%") AndAlso IsNumeric(tickers(i).Ticker.Replace("%", "").Trim) Then
+                rateTickers.Add(tickers(i))
+            ElseIf tickers(i).Ticker.Contains("(") AndAlso tickers(i).Ticker.Contains(")") Then
+                parenTickers.Add(tickers(i))
             Else
-                sc1.Add(rc1(i))
+                plainTickers.Add(tickers(i))
             End If
         Next
 
-        Dim ps1 As New List(Of p_cache)
+        Dim named As New List(Of p_cache)
 
         Parallel.Invoke(Sub()
-                            If ic1.Count > 0 Then
-                                Dim names() As String = Funds_SymName((From c In ic1 Select c.Ticker).ToArray)
-                                ' ps1 is shared by the parallel branches, so every Add is taken
+                            If parenTickers.Count > 0 Then
+                                Dim names() As String = Funds_SymName((From c In parenTickers Select c.Ticker).ToArray)
+                                ' named is shared by the parallel branches, so every Add is taken
                                 ' under this lock.
-                                SyncLock ps1
-                                    For n = 0 To ic1.Count - 1
-                                        ic1(n).Name = names(n)
-                                        ps1.Add(ic1(n))
+                                SyncLock named
+                                    For n = 0 To parenTickers.Count - 1
+                                        parenTickers(n).Name = names(n)
+                                        named.Add(parenTickers(n))
                                     Next
                                 End SyncLock
                             End If
                         End Sub,
                         Sub()
-                            If fc1.Count > 0 Then
-                                Dim names() As String = Futures_Contracts((From c In fc1 Select c.Ticker).ToArray, True)
-                                SyncLock ps1
-                                    For n = 0 To fc1.Count - 1
-                                        fc1(n).Name = names(n)
-                                        ps1.Add(fc1(n))
+                            If rateTickers.Count > 0 Then
+                                Dim names() As String = Futures_Contracts((From c In rateTickers Select c.Ticker).ToArray, True)
+                                SyncLock named
+                                    For n = 0 To rateTickers.Count - 1
+                                        rateTickers(n).Name = names(n)
+                                        named.Add(rateTickers(n))
                                     Next
                                 End SyncLock
                             End If
                         End Sub,
                         Sub()
-                            If sc1.Count > 0 Then
-                                Dim names() As String = Funds_SymName((From c In sc1 Select c.Ticker).ToArray)
-                                SyncLock ps1
-                                    For n = 0 To sc1.Count - 1
-                                        sc1(n).Name = names(n)
-                                        ps1.Add(sc1(n))
+                            If plainTickers.Count > 0 Then
+                                Dim names() As String = Funds_SymName((From c In plainTickers Select c.Ticker).ToArray)
+                                SyncLock named
+                                    For n = 0 To plainTickers.Count - 1
+                                        plainTickers(n).Name = names(n)
+                                        named.Add(plainTickers(n))
                                     Next
                                 End SyncLock
                             End If
@@ -146,9 +146,7 @@ Partial Public Class clssIxleRa
 
         ' Sorting on Rank puts the names back in the caller's order, whichever branch finished
         ' first.
-        Dim ss2 = From x In ps1 Order By CInt(x.Rank) Select x.Name
-
-        Return ss2.ToArray
+        Return (From x In named Order By CInt(x.Rank) Select x.Name).ToArray
 
     End Function
 
@@ -168,7 +166,7 @@ Partial Public Class clssIxleRa
         trim_list(strSym_List, s)
 
 
-        Dim tde As New List(Of String)
+        Dim nameLines As New List(Of String)
         If strSym_List.Count > 0 Then
 
 
@@ -180,8 +178,8 @@ Partial Public Class clssIxleRa
                 Dim symNameBlocks(1)() As String
                 Parallel.Invoke(Sub() symNameBlocks(0) = SymName_Directo(token, "symName3", strSym_List.GetRange(0, almostHalfArray + 1).ToArray, Nothing),
                                 Sub() symNameBlocks(1) = SymName_Directo(token, "symName3", strSym_List.GetRange(almostHalfArray + 1, strSym_List.Count - almostHalfArray - 1).ToArray, Nothing))
-                tde.AddRange(symNameBlocks(0))
-                tde.AddRange(symNameBlocks(1))
+                nameLines.AddRange(symNameBlocks(0))
+                nameLines.AddRange(symNameBlocks(1))
             Else
 
                 ' An empty String array is passed only for its runtime type, which Make_POST3 uses
@@ -196,7 +194,7 @@ Partial Public Class clssIxleRa
                 End If
 
 
-                tde = s1.ToList
+                nameLines = s1.ToList
 
             End If
 
@@ -205,12 +203,12 @@ Partial Public Class clssIxleRa
 
 
         SyncLock symName_Cache
-            For i = 0 To tde.Count - 1
+            For i = 0 To nameLines.Count - 1
                 Dim q As New clssSymName_cache
                 ' Each reply line is "TICKER|Name". The first field, trimmed and uppercased,
                 ' becomes the key, and the last field becomes the name.
-                q.Ticker = tde(i).Split("|").First.Trim.ToUpper
-                q.Name = tde(i).Split("|").Last
+                q.Ticker = nameLines(i).Split("|").First.Trim.ToUpper
+                q.Name = nameLines(i).Split("|").Last
                 If Not symName_Cache.ContainsKey(q.Ticker) Then
                     symName_Cache.Add(q.Ticker.Trim.ToUpper, q)
                 End If
@@ -397,12 +395,12 @@ Partial Public Class clssIxleRa
             Using objResponse As HttpWebResponse = objRequest.GetResponse
                 Dim resp As Stream = objResponse.GetResponseStream
                 ' The runtime type of _type picks the JSON contract that the response is read into.
-                Dim test = New Runtime.Serialization.Json.DataContractJsonSerializer(_type.GetType).ReadObject(resp)
+                Dim reply = New Runtime.Serialization.Json.DataContractJsonSerializer(_type.GetType).ReadObject(resp)
 
 
                 resp.Close()
 
-                Return test
+                Return reply
             End Using
         Catch ex As Exception
             Return CheckErrorFromDLL(ex, _type)
@@ -479,11 +477,11 @@ Partial Public Class clssIxleRa
                 ' goes to CheckErrorFromDLL.
                 customQuotas.MaxStringContentLength = 100000
 
-                Dim test = serializer.ReadObject(XmlDictionaryReader.CreateTextReader(resp, customQuotas))
+                Dim reply = serializer.ReadObject(XmlDictionaryReader.CreateTextReader(resp, customQuotas))
 
                 resp.Close()
 
-                Return test
+                Return reply
             End Using
         Catch ex As Exception
             Return CheckErrorFromDLL(ex, _type)
@@ -614,9 +612,9 @@ Partial Public Class clssIxleRa
             ' DataContractSerializer into expectedType's type.
             Dim ser As New System.Xml.Serialization.XmlSerializer(obj.GetType)
             Dim sb = New System.Text.StringBuilder()
-            Dim strwriteer = New StringWriter(sb)
-            ser.Serialize(strwriteer, obj)
-            strwriteer.Close()
+            Dim writer = New StringWriter(sb)
+            ser.Serialize(writer, obj)
+            writer.Close()
 
             Dim request As HttpWebRequest = HttpWebRequest.Create(url)
             ' Token and guid travel as HTTP headers here, not inside the body; guid is sent only
@@ -630,7 +628,7 @@ Partial Public Class clssIxleRa
             request.ReadWriteTimeout = 240000
 
             'convert serialized data to byte array
-            Dim myByteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(strwriteer.ToString())
+            Dim myByteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(writer.ToString())
 
             'add content length of byte array
             request.ContentLength = myByteArray.Length
@@ -651,11 +649,11 @@ Partial Public Class clssIxleRa
                 Dim reader = XmlDictionaryReader.CreateTextReader(resp, customQuotas)
 
 
-                Dim test = serializer.ReadObject(reader)
+                Dim reply = serializer.ReadObject(reader)
 
                 resp.Close()
 
-                Return test
+                Return reply
             End Using
         Catch ex As Exception
             ' Errors are reported against an empty Single array, whatever expectedType was.

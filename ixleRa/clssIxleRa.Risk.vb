@@ -206,32 +206,31 @@ Partial Public Class clssIxleRa
             Return UIlocal(_vPrices, Date2MarketDay(StartDate), Date2MarketDay(EndDate))
         Else
             CheckvPricesArray(vPrices)
-            Dim strMarketDayStart As Integer
-            Dim strMarketDayEnd As Integer
+            Dim marketDayStart As Integer
+            Dim marketDayEnd As Integer
 
             ' Integer dates below 32387 are used directly as market-day indexes. Larger
             ' integers and real dates go through Date2MarketDay.
             If StartDate.GetType Is GetType(Int32) Then
                 If StartDate < 32387 Then
-                    strMarketDayStart = CInt(StartDate)
+                    marketDayStart = CInt(StartDate)
                 Else
-                    strMarketDayStart = Date2MarketDay(StartDate)
+                    marketDayStart = Date2MarketDay(StartDate)
                 End If
             Else
-                strMarketDayStart = Date2MarketDay(StartDate)
+                marketDayStart = Date2MarketDay(StartDate)
             End If
             If EndDate.GetType Is GetType(Int32) Then
                 If EndDate < 32387 Then
-                    strMarketDayEnd = CInt(EndDate)
+                    marketDayEnd = CInt(EndDate)
                 Else
-                    strMarketDayEnd = Date2MarketDay(EndDate)
+                    marketDayEnd = Date2MarketDay(EndDate)
                 End If
             Else
-                strMarketDayEnd = Date2MarketDay(EndDate)
+                marketDayEnd = Date2MarketDay(EndDate)
             End If
 
-            Dim ulc = UIlocal(vPrices, strMarketDayStart, strMarketDayEnd)
-            Return ulc
+            Return UIlocal(vPrices, marketDayStart, marketDayEnd)
         End If
     End Function
     Private Function UIlocal(ByRef prices() As Single, intStart As Integer, intEnd As Integer) As Single
@@ -465,18 +464,18 @@ Partial Public Class clssIxleRa
 
         ' Dates are converted before the Nothing check, so a bad date fails even when no
         ' prices are given.
-        Dim strMarketDayStart As Integer = Date2MarketDay(StartDate)
-        Dim strMarketDayEnd As Integer = Date2MarketDay(EndDate)
+        Dim marketDayStart As Integer = Date2MarketDay(StartDate)
+        Dim marketDayEnd As Integer = Date2MarketDay(EndDate)
 
 
         If vPrices Is Nothing Then Return "1500000"
         If vPrices.GetType.ToString = "System.String" Then
             Dim _vPrices() As Single
             _vPrices = DivAdjPrices(vPrices)
-            Return CStr(MaxDrawDownlocal(_vPrices, strMarketDayStart, strMarketDayEnd, Format))
+            Return CStr(MaxDrawDownlocal(_vPrices, marketDayStart, marketDayEnd, Format))
         Else
             CheckvPricesArray(vPrices)
-            Return CStr(MaxDrawDownlocal(vPrices, strMarketDayStart, strMarketDayEnd, Format))
+            Return CStr(MaxDrawDownlocal(vPrices, marketDayStart, marketDayEnd, Format))
         End If
     End Function
     Private Function MaxDrawDownlocal(vPrices() As Single, intS As Integer, intE As Integer, Format As String)
@@ -599,17 +598,17 @@ Partial Public Class clssIxleRa
 
         ' Same order as MaxDrawDown: the dates are converted first, and Nothing returns the
         ' string "1500000".
-        Dim strMarketDayStart As Integer = Date2MarketDay(StartDate)
-        Dim strMarketDayEnd As Integer = Date2MarketDay(EndDate)
+        Dim marketDayStart As Integer = Date2MarketDay(StartDate)
+        Dim marketDayEnd As Integer = Date2MarketDay(EndDate)
 
         If vPrices Is Nothing Then Return "1500000"
         If vPrices.GetType.ToString = "System.String" Then
             Dim _vPrices() As Single
             _vPrices = DivAdjPrices(vPrices)
-            Return CStr(MaxGainlocal(_vPrices, strMarketDayStart, strMarketDayEnd, Format))
+            Return CStr(MaxGainlocal(_vPrices, marketDayStart, marketDayEnd, Format))
         Else
             CheckvPricesArray(vPrices)
-            Return CStr(MaxGainlocal(vPrices, strMarketDayStart, strMarketDayEnd, Format))
+            Return CStr(MaxGainlocal(vPrices, marketDayStart, marketDayEnd, Format))
         End If
     End Function
 

@@ -202,7 +202,7 @@ End Class
 ''' <summary>
 ''' Reads or creates the six-digit machine number, first in the registry and then in a local file.
 ''' </summary>
-<Serializable()> Public Class VB666
+<Serializable()> Public Class MachineGuid
 
     Private Const MID_Key As String = "NRValue"
 

@@ -49,7 +49,7 @@ Partial Public Class clssIxleRa
             GlobalAcctNum = AccountNumber.ToUpper
             GlobalAppID = ApplicationID.ToUpper()
             'get GUID
-            Dim guidReader As New VB666
+            Dim guidReader As New MachineGuid
             MUID = guidReader.MGUID_Read()
             'compute GlobalAppID
             GlobalAppID = Split(GlobalAppID, "LEINAD").First & "LEINAD" & MUID.ToString
@@ -84,38 +84,38 @@ Partial Public Class clssIxleRa
                     End Sub,
                     Sub()
                         ' Populate date array of type date, str, and ints
-                        Dim temDate() As Integer = New Integer() {}
-                        temDate = CType(makecalljson([base] + "GetDateArraydte/" + token + "," + GlobalAppID.ToUpper(), _
+                        Dim dateNumbers() As Integer = New Integer() {}
+                        dateNumbers = CType(makecalljson([base] + "GetDateArraydte/" + token + "," + GlobalAppID.ToUpper(), _
                          New Integer() {1}), Integer())
-                        Call CheckErrorsFromWS(temDate, "number()")
+                        Call CheckErrorsFromWS(dateNumbers, "number()")
 
                         ' Pre-resize arrays to avoid multiple resizes
-                        ReDim Preserve JDate(temDate.Count - 1)
-                        ReDim Preserve strDate(temDate.Count - 1)
-                        ReDim Preserve intDate(temDate.Count - 1)
+                        ReDim Preserve JDate(dateNumbers.Count - 1)
+                        ReDim Preserve strDate(dateNumbers.Count - 1)
+                        ReDim Preserve intDate(dateNumbers.Count - 1)
 
                         Dim defyear As Integer = 0
-                        For i As Integer = 0 To temDate.Count - 1
+                        For i As Integer = 0 To dateNumbers.Count - 1
                             ' Calendar dates arrive as integers in month-day-year order, so a
                             ' leading zero on the month is lost. 123199 has six digits and gives
                             ' 12/31/1999, while 10520 has five and gives 01/05/2020. A two-digit
                             ' year above 87 is read as 19xx and any other as 20xx.
-                            If temDate(i).ToString.Length = 6 Then
+                            If dateNumbers(i).ToString.Length = 6 Then
                                 'Year is 2 digit: above 87 is in the 1900s, otherwise in the 2000s
-                                If CDbl(temDate(i).ToString.Substring(4, 2)) > 87 Then
-                                    defyear = CInt(1900 + CDbl(temDate(i).ToString.Substring(4, 2)))
+                                If CDbl(dateNumbers(i).ToString.Substring(4, 2)) > 87 Then
+                                    defyear = CInt(1900 + CDbl(dateNumbers(i).ToString.Substring(4, 2)))
                                 Else
-                                    defyear = CInt(2000 + CDbl(temDate(i).ToString.Substring(4, 2)))
+                                    defyear = CInt(2000 + CDbl(dateNumbers(i).ToString.Substring(4, 2)))
                                 End If
-                                Dim tempDate As Date = New Date(defyear, CInt(temDate(i).ToString.Substring(0, 2)), CInt(temDate(i).ToString.Substring(2, 2)))
+                                Dim tempDate As Date = New Date(defyear, CInt(dateNumbers(i).ToString.Substring(0, 2)), CInt(dateNumbers(i).ToString.Substring(2, 2)))
                                 JDate(i) = tempDate
                             Else
-                                If CDbl(temDate(i).ToString.Substring(3, 2)) > 87 Then
-                                    defyear = CInt(1900 + CDbl(temDate(i).ToString.Substring(3, 2)))
+                                If CDbl(dateNumbers(i).ToString.Substring(3, 2)) > 87 Then
+                                    defyear = CInt(1900 + CDbl(dateNumbers(i).ToString.Substring(3, 2)))
                                 Else
-                                    defyear = CInt(2000 + CDbl(temDate(i).ToString.Substring(3, 2)))
+                                    defyear = CInt(2000 + CDbl(dateNumbers(i).ToString.Substring(3, 2)))
                                 End If
-                                Dim tempDate As Date = New Date(defyear, CInt(temDate(i).ToString.Substring(0, 1)), CInt(temDate(i).ToString.Substring(1, 2)))
+                                Dim tempDate As Date = New Date(defyear, CInt(dateNumbers(i).ToString.Substring(0, 1)), CInt(dateNumbers(i).ToString.Substring(1, 2)))
                                 JDate(i) = tempDate
                             End If
                             ' For 12/31/1999 these give "12-31-1999" and 19991231.
