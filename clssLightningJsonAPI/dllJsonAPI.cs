@@ -39,7 +39,7 @@ namespace clssLightningJsonAPI
         public clssLightningJsonAPI.FTFamily Family(string strFamilyName)
         {
             clssLightningJsonAPI.FTFamily aFTFamily = null;
-            clssLightningJsonAPI.FTFamily batch = new clssLightningJsonAPI.FTFamily();
+            clssLightningJsonAPI.FTFamily family = new clssLightningJsonAPI.FTFamily();
             bool IsFound = false;
             try
             {
@@ -81,15 +81,15 @@ namespace clssLightningJsonAPI
                 if (IsFound)
                 {
                     rqst_str = @base + "family/" + Uri.EscapeDataString(strFamilyName);
-                    batch = (clssLightningJsonAPI.FTFamily)(makecalljson(ref rqst_str, batch, headers));
+                    family = (clssLightningJsonAPI.FTFamily)(makecalljson(ref rqst_str, family, headers));
                 }
                 else
                 {
                     // Only a name found in neither list reaches this branch, giving a non-null
                     // result whose message is "Invalid Family".
-                    batch.err = new clssLightningJsonAPI.Err { message = "Invalid Family" };
+                    family.err = new clssLightningJsonAPI.Err { message = "Invalid Family" };
                 }
-                aFTFamily = batch;
+                aFTFamily = family;
             }
             catch (Exception ex)
             {
