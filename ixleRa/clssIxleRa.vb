@@ -576,7 +576,6 @@ Partial Public Class clssIxleRa
                 End If
 
                 SyncLock (p_cacheObj)
-                    p_sym(i) = p_sym(i)
                     'add to cache
                     If Not p_cacheObj.ContainsKey(p_sym(i).ToUpper.Trim) Then
                         Dim tempcache As New clssP_cache
